@@ -1,4 +1,5 @@
 using System;
+using System.Net;
 using System.Net.Sockets;
 using System.Threading;
 using System.Text;
@@ -48,7 +49,7 @@ namespace CardIDConsole
             try
             {
                 //Port not in use
-                tcpl = new TcpListener(p);
+                tcpl = new TcpListener(IPAddress.Loopback, p);
                 tcpl.Start();
                 tcpl.Stop();
             }
@@ -184,14 +185,15 @@ namespace CardIDConsole
             while (true)
             {
 
+                Socket mySocket = null;
                 try
                 {
-                    myListener = new TcpListener(port);
+                    myListener = new TcpListener(IPAddress.Loopback, port);
                     myListener.Start();
                     Console.WriteLine("Web Server Running... Press ^C to Stop...");
 
                     //Accept a new connection
-                    Socket mySocket = myListener.AcceptSocket();
+                    mySocket = myListener.AcceptSocket();
                     Console.WriteLine("Socket Type " + mySocket.SocketType);
                     if (mySocket.Connected)
                     {
@@ -203,9 +205,9 @@ namespace CardIDConsole
                         int i = mySocket.Receive(bReceive, bReceive.Length, 0);
 
                         //Convert Byte to String
-                        string sBuffer = Encoding.UTF8.GetString(bReceive);
+                        string sBuffer = Encoding.UTF8.GetString(bReceive, 0, i);
 
-                        iStartPos = sBuffer.IndexOf("HTTP", 1);
+                        iStartPos = sBuffer.IndexOf("HTTP", sBuffer.IndexOf(' ', sBuffer.IndexOf(' ') + 1));
 
                         string sHttpVersion = sBuffer.Substring(iStartPos, 8);
                         StringBuilder jsBuilder = new StringBuilder();
@@ -297,6 +299,7 @@ if (idcard_param != ""){
                 catch (Exception e)
                 {
                     Console.WriteLine(e.Message);
+                    mySocket?.Close();
                     myListener.Stop();
                 }
             }
@@ -312,7 +315,7 @@ if (idcard_param != ""){
                     {
                         bmp1.Save(ms, ImageFormat.Jpeg);
                         byte[] byteImage = ms.ToArray();
-                        var SigBase64 = "data:image/bmp;base64," + Convert.ToBase64String(byteImage); // Get Base64
+                        var SigBase64 = "data:image/jpeg;base64," + Convert.ToBase64String(byteImage); // Get Base64
                         return SigBase64;
                     }
                 }

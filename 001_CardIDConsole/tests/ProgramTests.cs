@@ -3,7 +3,10 @@ using System.Diagnostics;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
+using System.Linq;
 using System.Net;
+using System.Net.NetworkInformation;
+using System.Net.Sockets;
 using System.Text;
 using System.Threading;
 using Xunit;
@@ -89,6 +92,11 @@ namespace CardIDConsole.Tests
             string answer = program.Get("/?IdCard=1234567890121");
             Assert.StartsWith("cardidcallback([{", answer);
             Assert.Contains("\"PID\": \"1234567890121\"", answer);
+            foreach (var address in NetworkInterface.GetAllNetworkInterfaces()
+                .SelectMany(card => card.GetIPProperties().UnicastAddresses).Select(unicast => unicast.Address)
+                .Where(address => address.AddressFamily == AddressFamily.InterNetwork && !IPAddress.IsLoopback(address)))
+                using (var client = new TcpClient())
+                    Assert.Throws<SocketException>(() => client.Connect(address, 5050));
 
             using (var second = program.Start())
                 Assert.True(second.WaitForExit(15000), "a second start keeps running");

@@ -41,6 +41,11 @@ Public Class ChkInfoCard
         Try
             txtPIDno = iPIDNo
             txtPIDdata = ""
+            ' The card's and the server's answers of a previous call are not sent again.
+            TxtBoxPID = Nothing
+            TxtBoxCID = Nothing
+            TxtBoxKEY = Nothing
+            TxtBox5 = Nothing
             ' "-" is the return code shown in the error callback when no step has recorded a code.
             txtReturnValue = "-"
 
@@ -166,9 +171,8 @@ Public Class ChkInfoCard
             End If
         Else
             TxtBoxOutput = TxtBoxOutput & System.Environment.NewLine & "[" & returnCode.ToString & "] " & status.ToString
-            ' The status is stored for the page. TxtBoxPID and TxtBoxCID stay unset on a new
-            ' instance, so Send_9080 throws on Trim and GetPID returns the error callback with
-            ' this status.
+            ' The status is stored for the page. TxtBoxPID and TxtBoxCID stay unset, so Send_9080
+            ' throws on Trim and GetPID returns the error callback with this status.
             txtReturnValue = status.ToString
             Call Save_Log("Output/ " & TxtBoxOutput)
         End If
@@ -296,8 +300,8 @@ Public Class ChkInfoCard
                         Call Save_Log("Output/ " & TxtBoxOutput)
                     Else
                         ' TxtBox5 is only set when GetMatchStatus and EnvelopeGMSx both succeed.
-                        ' The failure branches here only log and do not throw. On a new instance,
-                        ' Send_9081 then trims Nothing and the chain ends in the error callback.
+                        ' The failure branches here only log and do not throw. Send_9081 then trims
+                        ' Nothing and the chain ends in the error callback.
                         TxtBox4 = tempOption
                         Call Save_Log("GetMatch/ " & TxtBox4)
 
@@ -340,8 +344,8 @@ Public Class ChkInfoCard
         regRequestDetail.PID = Encoding.Default.GetBytes(TxtBoxPID.Trim)
         regRequestDetail.cid = Encoding.Default.GetBytes(TxtBoxCID.Trim)
 
-        ' TxtBoxKEY is only set when the 9080 reply returns "00000". On a new instance it is
-        ' otherwise Nothing, Trim throws, and GetPID returns the error callback.
+        ' TxtBoxKEY is only set when the 9080 reply returns "00000". It is otherwise Nothing,
+        ' Trim throws, and GetPID returns the error callback.
         regRequestDetail.xxx = Encoding.Default.GetBytes(TxtBoxKEY.Trim)
         ' The prefix counts the trimmed text, but the untrimmed text follows it. If TxtBox5 is
         ' "ABC" followed by spaces, this sends "3:ABC" followed by the same spaces.
@@ -658,8 +662,8 @@ Public Class ChkInfoCard
         txtPIDdata = txtPIDdata & """age"": ""-"", "
         txtPIDdata = txtPIDdata & """FPID"": ""-"", "
         txtPIDdata = txtPIDdata & """MPID"": ""-"", "
-        txtPIDdata = txtPIDdata & """FFNAME"": ""-"", "
-        txtPIDdata = txtPIDdata & """MFNAME"": ""-"", "
+        txtPIDdata = txtPIDdata & """FFName"": ""-"", "
+        txtPIDdata = txtPIDdata & """MFName"": ""-"", "
         txtPIDdata = txtPIDdata & """FNat"": ""-"", "
         txtPIDdata = txtPIDdata & """MNat"": ""-"", "
         txtPIDdata = txtPIDdata & """ChangeNat"": ""-"", "

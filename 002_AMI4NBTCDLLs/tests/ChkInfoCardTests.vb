@@ -25,11 +25,18 @@ Public Class ChkInfoCardTests
 
     <Fact>
     Public Sub ARegistryHitGivesTheRecordWithDobAsDayMonthYear()
-        Dim answer As String = New ChkInfoCard().GetPID("3100500123456")
+        Dim lookup As New ChkInfoCard()
+        Dim answer As String = lookup.GetPID("3100500123456")
         Assert.Contains("""returnCode"": ""00000""", answer)
         Assert.Contains("""PID"": ""3100500123456""", answer)
         Assert.Contains("""FNAME"": ""มาลี""", answer)
         Assert.Contains("""Dob"": ""22/07/2530""", answer)
+
+        ' A second call on the same instance sends no answer of the first one again.
+        File.Delete(Path.Combine(folder, "card.txt"))
+        answer = lookup.GetPID("3100500123456")
+        Assert.Contains("""returnCode"": ""1100""", answer)
+        Assert.Contains("""PID"": ""-""", answer)
     End Sub
 
     <Fact>
