@@ -217,8 +217,8 @@ namespace CardIDConsole
                         string personInfo = "";
                         string idcard_param = "";
 // chkinfocard
-if (sBuffer.ToString().IndexOf("IdCard") >= 0 ) {
-    idcard_param = sBuffer.ToString().Substring(sBuffer.ToString().IndexOf("IdCard") + 7,13);
+if (sBuffer.IndexOf("IdCard") >= 0 ) {
+    idcard_param = sBuffer.Substring(sBuffer.IndexOf("IdCard") + 7,13);
 }
 
 requestString += "<br> IdCard:" + idcard_param;
@@ -227,7 +227,7 @@ Console.WriteLine(requestString);
 
 if (idcard_param != ""){
     AMI4NBTCDLLs.ChkInfoCard c = new AMI4NBTCDLLs.ChkInfoCard();
-    personInfo =   c.GetPID(requestString.Substring(requestString.IndexOf(("IdCard")) + 7));
+    personInfo =   c.GetPID(requestString.Substring(requestString.IndexOf("IdCard") + 7));
     jsBuilder.Append(personInfo);
 }else{
 
@@ -314,9 +314,7 @@ if (idcard_param != ""){
                     using (MemoryStream ms = new MemoryStream())
                     {
                         bmp1.Save(ms, ImageFormat.Jpeg);
-                        byte[] byteImage = ms.ToArray();
-                        var SigBase64 = "data:image/jpeg;base64," + Convert.ToBase64String(byteImage); // Get Base64
-                        return SigBase64;
+                        return "data:image/jpeg;base64," + Convert.ToBase64String(ms.ToArray()); // Get Base64
                     }
                 }
             }
@@ -343,7 +341,7 @@ if (idcard_param != ""){
             Byte[] bSendData = Encoding.UTF8.GetBytes(sBuffer);
             SendToBrowser(bSendData, ref mySocket);
             Console.WriteLine("Total Bytes : " + iTotBytes.ToString());
-            Console.WriteLine("Header Detail:\r\n " + sBuffer.ToString());
+            Console.WriteLine("Header Detail:\r\n " + sBuffer);
         }
 
         public string ConvertToDateTH(string dt)
