@@ -23,7 +23,7 @@ namespace CardIDConsole
         private const int RESTORE = 9;
 
         // define window handle
-        static nint processHandle;
+        static nint windowHandle;
 		// define notify icon
 		static NotifyIcon notifyIcon = new NotifyIcon();
         // define menu items for notify icon
@@ -86,7 +86,7 @@ namespace CardIDConsole
                 thread1.Start();
 
                 // Get handle for the current process( window )
-                processHandle = Process.GetCurrentProcess().MainWindowHandle;
+                windowHandle = Process.GetCurrentProcess().MainWindowHandle;
                 // hide the program as a windows service
                 ResizeWindow(false);
                 // Create a message loop
@@ -120,14 +120,14 @@ namespace CardIDConsole
             {
                 RestoreMenu.Enabled = false;
                 HideMenu.Enabled = true;
-                ShowWindow(processHandle, RESTORE);
+                ShowWindow(windowHandle, RESTORE);
             }
             else
             {
                 RestoreMenu.Enabled = true;
                 HideMenu.Enabled = false;
-                ShowWindow(processHandle, MINIMIZE);
-                ShowWindow(processHandle, HIDE);
+                ShowWindow(windowHandle, MINIMIZE);
+                ShowWindow(windowHandle, HIDE);
             }
         }
     }
