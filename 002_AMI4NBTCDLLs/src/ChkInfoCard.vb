@@ -22,8 +22,8 @@ Public Class ChkInfoCard
     Private TxtBoxCID As String
     Private TxtBoxLKOfficeCode As String
     Private TxtBoxKEY As String
-    Private TxtBox4 As String
-    Private TxtBox5 As String
+    Private TxtBoxGetMatch As String
+    Private TxtBoxEnvelope As String
     Private TxtBoxXKey As String
     Private TxtBoxTKey As String
     Private TxtBoxPIDex As String
@@ -45,7 +45,7 @@ Public Class ChkInfoCard
             TxtBoxPID = Nothing
             TxtBoxCID = Nothing
             TxtBoxKEY = Nothing
-            TxtBox5 = Nothing
+            TxtBoxEnvelope = Nothing
             ' "-" is the return code shown in the error callback when no step has recorded a code.
             txtReturnValue = "-"
 
@@ -56,7 +56,7 @@ Public Class ChkInfoCard
             Else
                 TxtBoxPIDex = txtPIDno
                 ' The order matters. 9080 needs the PID and CID read from the card. The PIN step
-                ' converts the KEY from 9080. 9081 sends that KEY with the PIN step's TxtBox5.
+                ' converts the KEY from 9080. 9081 sends that KEY with the PIN step's TxtBoxEnvelope.
                 ' 0101 sends the PID, CID and KEY again.
                 Get_CardReader()
                 Get_CardID()
@@ -282,14 +282,14 @@ Public Class ChkInfoCard
 
                 ' The 9080 KEY is converted with a length of 32, and the string length is passed
                 ' along with it.
-                Dim result2 As String = hex.Bin2Str(TxtBoxKEY, 32)
-                Dim str_len As Integer = result2.Length
+                Dim keyHex As String = hex.Bin2Str(TxtBoxKEY, 32)
+                Dim str_len As Integer = keyHex.Length
                 Dim tempOption As String = Space(64)
                 Dim maximumLength As Integer = 64
                 Dim succOption As Integer = 0
 
 
-                returnCode = SCAPI.GetMatchStatus(tempNodeIndex, matchMethod, result2, str_len, tempOption, maximumLength, succOption, status)
+                returnCode = SCAPI.GetMatchStatus(tempNodeIndex, matchMethod, keyHex, str_len, tempOption, maximumLength, succOption, status)
                 If returnCode <> 0 Then
                     TxtBoxOutput = TxtBoxOutput & System.Environment.NewLine & "Get Match Status Error " & status.ToString
                     Call Save_Log("Output/ " & TxtBoxOutput)
@@ -299,11 +299,11 @@ Public Class ChkInfoCard
                         TxtBoxOutput = TxtBoxOutput & System.Environment.NewLine & "Match Status not match " & succOption.ToString
                         Call Save_Log("Output/ " & TxtBoxOutput)
                     Else
-                        ' TxtBox5 is only set when GetMatchStatus and EnvelopeGMSx both succeed.
+                        ' TxtBoxEnvelope is only set when GetMatchStatus and EnvelopeGMSx both succeed.
                         ' The failure branches here only log and do not throw. Send_9081 then trims
                         ' Nothing and the chain ends in the error callback.
-                        TxtBox4 = tempOption
-                        Call Save_Log("GetMatch/ " & TxtBox4)
+                        TxtBoxGetMatch = tempOption
+                        Call Save_Log("GetMatch/ " & TxtBoxGetMatch)
 
                         Dim tempMaxOptionLen1 As Integer = 255
                         Dim tempOption1 As String = Space(255)
@@ -315,8 +315,8 @@ Public Class ChkInfoCard
                             TxtBoxOutput = TxtBoxOutput & System.Environment.NewLine & "Envelop not work"
                             Call Save_Log("Output/ " & TxtBoxOutput)
                         Else
-                            TxtBox5 = tempOption1
-                            Call Save_Log("EnvelopGMXs/ " & TxtBox5)
+                            TxtBoxEnvelope = tempOption1
+                            Call Save_Log("EnvelopGMXs/ " & TxtBoxEnvelope)
 
                         End If
                     End If
@@ -347,9 +347,9 @@ Public Class ChkInfoCard
         ' TxtBoxKEY is only set when the 9080 reply returns "00000". It is otherwise Nothing,
         ' Trim throws, and GetPID returns the error callback.
         regRequestDetail.xxx = Encoding.Default.GetBytes(TxtBoxKEY.Trim)
-        ' The prefix counts the trimmed text, but the untrimmed text follows it. If TxtBox5 is
+        ' The prefix counts the trimmed text, but the untrimmed text follows it. If TxtBoxEnvelope is
         ' "ABC" followed by spaces, this sends "3:ABC" followed by the same spaces.
-        regRequestDetail.yyy = Encoding.Default.GetBytes(TxtBox5.Trim.Length.ToString & ":" & TxtBox5)
+        regRequestDetail.yyy = Encoding.Default.GetBytes(TxtBoxEnvelope.Trim.Length.ToString & ":" & TxtBoxEnvelope)
 
         sendLength = Marshal.SizeOf(regRequestDetail)
         replyLength = Marshal.SizeOf(regReplyDetail)
