@@ -63,10 +63,10 @@ namespace CardIDConsole
                 var cms = new ContextMenuStrip();
                 // add the Hide Menu Item to context menus
                 HideMenu = new ToolStripMenuItem("Hide");
-                HideMenu.Click += new EventHandler(Minimize_Click);
+                HideMenu.Click += new EventHandler(Hide_Click);
                 // Add the Restore Window menu item
                 RestoreMenu = new ToolStripMenuItem("Restore");
-                RestoreMenu.Click += new EventHandler(Maximize_Click);
+                RestoreMenu.Click += new EventHandler(Restore_Click);
                 // Add the Exit menu item, to shutdown the application
                 ExitMenu = new ToolStripMenuItem("Exit");
                 ExitMenu.Click += new EventHandler(CleanExit);
@@ -103,13 +103,13 @@ namespace CardIDConsole
             Environment.Exit(1);
         }
 
-        static void Minimize_Click(object sender, EventArgs e)
+        static void Hide_Click(object sender, EventArgs e)
         {
             // minimize the program
             ResizeWindow(false);
         }
 
-        static void Maximize_Click(object sender, EventArgs e)
+        static void Restore_Click(object sender, EventArgs e)
         {
             // show the program
             ResizeWindow(true);
